@@ -45,7 +45,7 @@ Public Class RentalPolicy
     Public Property IsActive As Boolean = True
 End Class
 
-Public Class DashboardSummary
+Partial Public Class DashboardSummary
     Public Property ReservationCount As Integer
     Public Property RentalCount As Integer
     Public Property OverdueCount As Integer

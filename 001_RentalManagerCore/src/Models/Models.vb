@@ -93,7 +93,7 @@ Public Class Customer
     Public Property IsDeleted As Boolean
 End Class
 
-Public Class DashboardSummary
+Partial Public Class DashboardSummary
     Public Property Customers As Long
     Public Property Products As Long
     Public Property Assets As Long
