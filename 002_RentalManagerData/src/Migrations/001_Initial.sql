@@ -1,0 +1,190 @@
+-- Schema version 1: application metadata, company, users, catalog, stock, assets, audit and settings.
+-- Times are UTC text 'yyyy-MM-dd HH:mm:ss' (CURRENT_TIMESTAMP), the form DbTime reads and writes.
+CREATE TABLE AppMetadata (
+    Id INTEGER PRIMARY KEY CHECK (Id = 1),
+    ApplicationId TEXT NOT NULL,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+INSERT INTO AppMetadata(Id, ApplicationId) VALUES (1, 'RentalManagerPRO');
+
+CREATE TABLE SchemaVersions (
+    VersionNo INTEGER PRIMARY KEY,
+    MigrationName TEXT NOT NULL,
+    Checksum TEXT NOT NULL,
+    AppliedAt TEXT NOT NULL
+);
+
+CREATE TABLE Companies (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    CompanyName TEXT NOT NULL,
+    BusinessNumber TEXT NOT NULL DEFAULT '',
+    RepresentativeName TEXT NOT NULL DEFAULT '',
+    Phone TEXT NOT NULL DEFAULT '',
+    Email TEXT NOT NULL DEFAULT '',
+    Address TEXT NOT NULL DEFAULT '',
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE Branches (
+    Id INTEGER PRIMARY KEY,
+    CompanyId INTEGER NOT NULL REFERENCES Companies(Id),
+    BranchCode TEXT NOT NULL UNIQUE,
+    BranchName TEXT NOT NULL,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE Users (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    BranchId INTEGER NOT NULL REFERENCES Branches(Id),
+    LoginId TEXT NOT NULL UNIQUE,
+    UserName TEXT NOT NULL,
+    PasswordHash TEXT NOT NULL,
+    PasswordSalt TEXT NOT NULL,
+    PasswordIterations INTEGER NOT NULL,
+    PasswordAlgorithm TEXT NOT NULL DEFAULT 'PBKDF2-SHA256',
+    RoleCode TEXT NOT NULL DEFAULT 'STAFF' CHECK (RoleCode IN ('ADMIN', 'STAFF')),
+    IsActive INTEGER NOT NULL DEFAULT 1,
+    FailedLoginCount INTEGER NOT NULL DEFAULT 0,
+    LockedUntilUtc TEXT,
+    LastLoginAt TEXT,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE Customers (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    CustomerCode TEXT NOT NULL UNIQUE,
+    CustomerType TEXT NOT NULL DEFAULT 'PERSON' CHECK (CustomerType IN ('PERSON', 'BUSINESS')),
+    CustomerName TEXT NOT NULL,
+    Mobile TEXT NOT NULL DEFAULT '',
+    Phone TEXT NOT NULL DEFAULT '',
+    Email TEXT NOT NULL DEFAULT '',
+    BusinessNumber TEXT NOT NULL DEFAULT '',
+    RepresentativeName TEXT NOT NULL DEFAULT '',
+    Address TEXT NOT NULL DEFAULT '',
+    Memo TEXT NOT NULL DEFAULT '',
+    IsDeleted INTEGER NOT NULL DEFAULT 0,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE Categories (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    CategoryName TEXT NOT NULL UNIQUE,
+    IsActive INTEGER NOT NULL DEFAULT 1,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+INSERT INTO Categories(Id, CategoryName) VALUES (1, '기본');
+
+CREATE TABLE RentalPolicies (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    PolicyName TEXT NOT NULL UNIQUE,
+    RentalUnit TEXT NOT NULL DEFAULT 'DAY' CHECK (RentalUnit IN ('HOUR', 'DAY', 'WEEK', 'MONTH')),
+    MinimumDuration INTEGER NOT NULL DEFAULT 1,
+    DefaultDepositAmount INTEGER NOT NULL DEFAULT 0,
+    LateFeeAmount INTEGER NOT NULL DEFAULT 0,
+    Terms TEXT NOT NULL DEFAULT '',
+    IsActive INTEGER NOT NULL DEFAULT 1,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+INSERT INTO RentalPolicies(Id, PolicyName) VALUES (1, '기본 정책');
+
+CREATE TABLE Products (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    ProductCode TEXT NOT NULL UNIQUE,
+    ProductName TEXT NOT NULL,
+    CategoryId INTEGER NOT NULL REFERENCES Categories(Id),
+    RentalPolicyId INTEGER NOT NULL REFERENCES RentalPolicies(Id),
+    InventoryMode TEXT NOT NULL CHECK (InventoryMode IN ('SERIAL', 'QUANTITY')),
+    Manufacturer TEXT NOT NULL DEFAULT '',
+    ModelName TEXT NOT NULL DEFAULT '',
+    DefaultRentalUnit TEXT NOT NULL DEFAULT 'DAY' CHECK (DefaultRentalUnit IN ('HOUR', 'DAY', 'WEEK', 'MONTH')),
+    DefaultRentalPrice INTEGER NOT NULL DEFAULT 0,
+    DefaultDeposit INTEGER NOT NULL DEFAULT 0,
+    Description TEXT NOT NULL DEFAULT '',
+    IsActive INTEGER NOT NULL DEFAULT 1,
+    IsDeleted INTEGER NOT NULL DEFAULT 0,
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE ProductStocks (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    ProductId INTEGER NOT NULL REFERENCES Products(Id),
+    BranchId INTEGER NOT NULL REFERENCES Branches(Id),
+    StockQty INTEGER NOT NULL DEFAULT 0 CHECK (StockQty >= 0),
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UNIQUE (ProductId, BranchId)
+);
+
+CREATE TABLE StockMovements (
+    Id INTEGER PRIMARY KEY,
+    ProductId INTEGER NOT NULL REFERENCES Products(Id),
+    BranchId INTEGER NOT NULL REFERENCES Branches(Id),
+    Delta INTEGER NOT NULL,
+    OldQty INTEGER NOT NULL,
+    NewQty INTEGER NOT NULL,
+    Reason TEXT NOT NULL,
+    UserId INTEGER NOT NULL REFERENCES Users(Id),
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+CREATE INDEX IX_StockMovements_Product ON StockMovements(ProductId);
+
+CREATE TABLE Assets (
+    Id INTEGER PRIMARY KEY,
+    RowVersion INTEGER NOT NULL DEFAULT 1,
+    AssetCode TEXT NOT NULL UNIQUE,
+    ProductId INTEGER NOT NULL REFERENCES Products(Id),
+    BranchId INTEGER NOT NULL REFERENCES Branches(Id),
+    SerialNumber TEXT UNIQUE,
+    AssetStatus TEXT NOT NULL DEFAULT 'AVAILABLE' CHECK (AssetStatus IN ('AVAILABLE', 'RENTED', 'INSPECTION', 'CLEANING', 'REPAIR', 'LOST', 'DISPOSED', 'SOLD', 'DISABLED')),
+    StorageLocation TEXT NOT NULL DEFAULT '',
+    PurchaseDate TEXT,
+    PurchasePrice INTEGER NOT NULL DEFAULT 0,
+    Memo TEXT NOT NULL DEFAULT '',
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+CREATE INDEX IX_Assets_Product ON Assets(ProductId);
+
+CREATE TABLE AssetStatusHistory (
+    Id INTEGER PRIMARY KEY,
+    AssetId INTEGER NOT NULL REFERENCES Assets(Id),
+    PreviousStatus TEXT,
+    NewStatus TEXT NOT NULL,
+    Reason TEXT NOT NULL DEFAULT '',
+    UserId INTEGER REFERENCES Users(Id),
+    ChangedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+CREATE INDEX IX_AssetStatusHistory_Asset ON AssetStatusHistory(AssetId);
+
+CREATE TABLE AuditLogs (
+    Id INTEGER PRIMARY KEY,
+    UserId INTEGER REFERENCES Users(Id),
+    ActionType TEXT NOT NULL,
+    EntityType TEXT NOT NULL,
+    EntityId INTEGER,
+    Description TEXT NOT NULL DEFAULT '',
+    CreatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE SystemSettings (
+    SettingKey TEXT PRIMARY KEY,
+    SettingValue TEXT,
+    UpdatedAt TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+CREATE TABLE DocumentSequences (
+    Prefix TEXT PRIMARY KEY,
+    LastValue INTEGER NOT NULL DEFAULT 0
+);
