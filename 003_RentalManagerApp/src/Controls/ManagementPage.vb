@@ -224,7 +224,7 @@ Namespace Controls
                                                             If Not _suppressFilterEvents Then RefreshData()
                                                         End Sub
             AddHandler _search.KeyDown,
-                Sub(sender, e As KeyEventArgs)
+                Sub(sender As Object, e As KeyEventArgs)
                     If e.KeyCode = Keys.Enter Then
                         ' This stops the Enter key from being processed further by the text box
                         ' once the search has started.
@@ -239,7 +239,7 @@ Namespace Controls
                                                   If e.RowIndex >= 0 Then EditSelected()
                                               End Sub
             AddHandler _grid.KeyDown,
-                Sub(sender, e As KeyEventArgs)
+                Sub(sender As Object, e As KeyEventArgs)
                     ' Enter opens the current row only when the edit button is enabled, so
                     ' archived rows and rows clicked during a load are skipped.
                     If e.KeyCode = Keys.Enter AndAlso _editButton.Enabled Then

@@ -186,7 +186,7 @@ Namespace Controls
             _grid.Name = "RentalGrid"
             _grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
             root.Controls.Add(_grid, 0, 5)
-            Dim footer As FlowLayoutPanel = UiTheme.Stack(0)
+            Dim footer As TableLayoutPanel = UiTheme.Stack(0)
             footer.Padding = New Padding(0, 10, 0, 0)
             _summary = UiTheme.WrappedLabel("", 10.0!, True) : _summary.Dock = DockStyle.Fill
             _preview = UiTheme.WrappedLabel("", 9.0!)

@@ -54,7 +54,7 @@ Public NotInheritable Class SearchResultsPage
             table.Columns.Add(name, GetType(String))
         Next
         Try
-            For Each list In New CatalogList() {CatalogList.Customers, CatalogList.Products, CatalogList.Single, CatalogList.Stock}
+            For Each list In New CatalogList() {CatalogList.Customers, CatalogList.Products, CatalogList.Assets, CatalogList.Stocks}
                 Using data = _services.Catalog.ReadList(list, query, False)
                     For Each row As DataRow In data.Rows
                         Dim kind As String, idColumn As String, nameColumn As String, detail As String
@@ -63,7 +63,7 @@ Public NotInheritable Class SearchResultsPage
                                 kind = "고객" : idColumn = "고객번호" : nameColumn = "고객명" : detail = Convert.ToString(row("휴대전화"))
                             Case CatalogList.Products
                                 kind = "상품" : idColumn = "상품번호" : nameColumn = "상품명" : detail = Convert.ToString(row("재고방식"))
-                            Case CatalogList.Single
+                            Case CatalogList.Assets
                                 kind = "실물 자산" : idColumn = "자산번호" : nameColumn = "상품명" : detail = Convert.ToString(row("시리얼번호"))
                             Case Else
                                 ' For example, a held count of 1234 shows as "1,234개 보유", using
@@ -93,9 +93,9 @@ Public NotInheritable Class SearchResultsPage
                     changed = _editors.Customer(FindForm(), id)
                 Case CatalogList.Products
                     changed = _editors.Product(FindForm(), id)
-                Case CatalogList.Single
+                Case CatalogList.Assets
                     changed = _editors.Asset(FindForm(), id)
-                Case CatalogList.Stock
+                Case CatalogList.Stocks
                     changed = _editors.Stock(FindForm(), id)
                 Case Else
                     Return

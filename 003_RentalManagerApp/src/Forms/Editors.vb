@@ -124,7 +124,7 @@ Namespace Forms
                 form.AddSection("추가 정보 (선택)", "제조사, 모델명, 정책과 사용 여부를 설정합니다.", True, True)
                 Dim manufacturerTextBox = form.AddText("제조사", current.Manufacturer, 100)
                 Dim modelTextBox = form.AddText("모델명", current.ModelName, 100)
-                Dim policyCombo = form.AddLookup("렌탈정책 *", _services.Catalog.Lookups(CatalogList.RentalPolicies, ""), current.RentalPolicyId)
+                Dim policyCombo = form.AddLookup("렌탈정책 *", _services.Catalog.Lookups(CatalogList.Policies, ""), current.RentalPolicyId)
                 Dim activeCheck = form.AddCheck("상품 사용", current.IsActive)
                 Dim memoTextBox = form.AddText("설명", current.Description, 4000, True)
                 form.AddText("상품번호", If(id = 0L, "저장하면 자동으로 생성됩니다.", current.ProductCode), 200, False, False, True)

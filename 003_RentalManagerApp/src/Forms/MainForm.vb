@@ -312,7 +312,7 @@ Public NotInheritable Class MainForm
         Dim archive As Action(Of Long, Long, Boolean) = Nothing
         ' Archiving is wired only for customers and products, and only for administrators.
         ' canRegister also controls the registration button.
-        Dim canRegister = kind = CatalogList.Customer OrElse kind = CatalogList.Product
+        Dim canRegister = kind = CatalogList.Customers OrElse kind = CatalogList.Products
         If canRegister AndAlso _services.Session.IsAdministrator Then
             archive = Sub(id, version, archived) _services.Catalog.SetArchived(kind, id, version, archived)
         End If
@@ -321,11 +321,11 @@ Public NotInheritable Class MainForm
 
     Private Shared Function RegistrationCaption(kind As CatalogList) As String
         Select Case kind
-            Case CatalogList.Customer : Return "고객 등록"
-            Case CatalogList.Product : Return "상품 등록"
-            Case CatalogList.Asset : Return "실물 자산 등록"
-            Case CatalogList.Category : Return "분류 추가"
-            Case CatalogList.Policy : Return "정책 추가"
+            Case CatalogList.Customers : Return "고객 등록"
+            Case CatalogList.Products : Return "상품 등록"
+            Case CatalogList.Assets : Return "실물 자산 등록"
+            Case CatalogList.Categories : Return "분류 추가"
+            Case CatalogList.Policies : Return "정책 추가"
             Case Else : Return "신규 등록"
         End Select
     End Function
@@ -336,24 +336,24 @@ Public NotInheritable Class MainForm
             Case "search" : Return New SearchResultsPage(_services, _editors)
             Case "help" : Return New HelpPage()
             Case "dashboard" : Return New DashboardPage(_services, _editors, AddressOf Navigate)
-            Case "customers" : Return CatalogPage(CatalogList.Customer, "고객 관리", "고객명, 고객번호, 휴대전화로 검색합니다.", AddressOf _editors.Customer)
-            Case "products" : Return CatalogPage(CatalogList.Product, "상품 관리", "상품명, 상품번호, 모델명으로 검색합니다. 상품과 실물 자산을 구분해 등록하세요.", AddressOf _editors.Product)
-            Case "assets" : Return CatalogPage(CatalogList.Asset, "개별 자산 관리", "자산번호, 시리얼번호, 상품명으로 검색합니다. 상태를 바꾸면 이력이 기록됩니다.", AddressOf _editors.Asset, AddressOf _services.Catalog.ReadAssetHistory)
+            Case "customers" : Return CatalogPage(CatalogList.Customers, "고객 관리", "고객명, 고객번호, 휴대전화로 검색합니다.", AddressOf _editors.Customer)
+            Case "products" : Return CatalogPage(CatalogList.Products, "상품 관리", "상품명, 상품번호, 모델명으로 검색합니다. 상품과 실물 자산을 구분해 등록하세요.", AddressOf _editors.Product)
+            Case "assets" : Return CatalogPage(CatalogList.Assets, "개별 자산 관리", "자산번호, 시리얼번호, 상품명으로 검색합니다. 상태를 바꾸면 이력이 기록됩니다.", AddressOf _editors.Asset, AddressOf _services.Catalog.ReadAssetHistory)
             ' This list always excludes archived rows, whatever includeArchived is.
-            Case "stocks" : Return New ManagementPage("수량 재고 관리", "매장에 남아 있는 수량입니다. 대여 중 수량은 제외되며 예약 시 기간별 가용 수량을 확인합니다.", Function(keyword, includeArchived) _services.Catalog.ReadList(CatalogList.Stock, keyword, False), AddressOf _editors.Stock, Nothing, AddressOf _services.Catalog.ReadStockHistory, False, "입고·차감", "선택 상품 입고·차감")
+            Case "stocks" : Return New ManagementPage("수량 재고 관리", "매장에 남아 있는 수량입니다. 대여 중 수량은 제외되며 예약 시 기간별 가용 수량을 확인합니다.", Function(keyword, includeArchived) _services.Catalog.ReadList(CatalogList.Stocks, keyword, False), AddressOf _editors.Stock, Nothing, AddressOf _services.Catalog.ReadStockHistory, False, "입고·차감", "선택 상품 입고·차감")
             Case "categories"
                 ' Non-administrators get no editor for this list.
                 Dim editor As Func(Of IWin32Window, Long, Boolean) = Nothing
                 If _services.Session.IsAdministrator Then editor = AddressOf _editors.Category
-                Return CatalogPage(CatalogList.Category, "카테고리", "상품 분류를 설정합니다. 직원은 조회만 가능합니다.", editor)
+                Return CatalogPage(CatalogList.Categories, "카테고리", "상품 분류를 설정합니다. 직원은 조회만 가능합니다.", editor)
             Case "policies"
                 Dim editor As Func(Of IWin32Window, Long, Boolean) = Nothing
                 If _services.Session.IsAdministrator Then editor = AddressOf _editors.Policy
-                Return CatalogPage(CatalogList.Policy, "렌탈정책", "기본 단위와 보증금·연체료 기준을 저장합니다. 계약 계산 기능은 다음 단계입니다.", editor)
+                Return CatalogPage(CatalogList.Policies, "렌탈정책", "기본 단위와 보증금·연체료 기준을 저장합니다. 계약 계산 기능은 다음 단계입니다.", editor)
             ' Besides the sidebar check, creating this page requires an administrator, so the page
             ' is never built for other users.
             Case "users" : _services.Session.RequireAdministrator() : Return New ManagementPage("사용자 관리", "관리자와 직원 계정을 관리합니다. 비밀번호 재설정 시 잠금이 해제됩니다.", AddressOf ReadUsers, AddressOf _editors.User, Nothing, Nothing, False, "신규 등록", "선택 항목 수정")
-            Case "audit" : Return CatalogPage(CatalogList.AuditLog, "작업 이력", "처리 내용, 대상 코드, 담당자 이름으로 검색합니다. 비밀번호는 기록하지 않습니다.", Nothing)
+            Case "audit" : Return CatalogPage(CatalogList.Audit, "작업 이력", "처리 내용, 대상 코드, 담당자 이름으로 검색합니다. 비밀번호는 기록하지 않습니다.", Nothing)
             Case "settings" : _services.Session.RequireAdministrator()
                 Dim settingsPage As New SettingsPage(_services, _editors)
                 ' HasQueuedRestore is set before Close so OnFormClosing skips the exit backup.
