@@ -57,6 +57,20 @@ Public Class SurfacePanel
         Return _outline
     End Function
 
+    ''' <summary>
+    ''' Mono's scroll bars fail on the management pages' selection preview, which those pages hide
+    ''' and show in a collapsing column (ArgumentOutOfRangeException from
+    ''' ScrollableControl.Recalculate), so under Mono that surface does not scroll.
+    ''' </summary>
+    Public Overrides Property AutoScroll As Boolean
+        Get
+            Return MyBase.AutoScroll
+        End Get
+        Set(value As Boolean)
+            MyBase.AutoScroll = value AndAlso Not (Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Name = "SelectionPreview")
+        End Set
+    End Property
+
     Protected Overrides Sub OnPaintBackground(e As PaintEventArgs)
         UiGeometry.PaintButtonBackground(Me, e.Graphics)
         If Width < 4 OrElse Height < 4 Then Return
