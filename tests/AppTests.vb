@@ -8,23 +8,14 @@ Imports Xunit
 
 Public Class AppTests
     ''' <summary>
-    ''' AppServices over a temporary data folder, behind the licence gate by the test's own call,
-    ''' after first-run setup through the services.
+    ''' The program's services after first-run setup, with a customer and a stocked product.
     ''' </summary>
     Private Shared Function SignedIn(administrator As Boolean) As AppServices
-        Dim services As New AppServices(New AppPaths(TestFolder.Create()))
-        services.ServerAuth.Gate.Authorize()
-        services.Paths.EnsureDirectories()
-        services.Database.InitializeDatabase()
-        services.Session.CurrentUser = services.Authentication.SetupAndSignIn("테스트 렌탈", "admin", "관리자", "admin-pass")
-        Dim customer = services.Catalog.SaveCustomer(New Customer With {.CustomerName = "김고객"})
-        Dim chair = services.Catalog.SaveProduct(New Product With {.ProductName = "의자", .InventoryMode = "QUANTITY", .DefaultRentalPrice = 3000})
-        services.Catalog.AdjustStock(chair, 5, "입고")
-        If Not administrator Then
-            services.Users.Save(New UserEdit With {.LoginId = "staff", .UserName = "직원"}, "staff-pass")
-            services.Session.CurrentUser = services.Authentication.Login("staff", "staff-pass")
-        End If
-        Return services
+        Dim store As New Store()
+        store.AddCustomer("김고객")
+        store.Catalog.AdjustStock(store.AddProduct("의자", "QUANTITY", 3000), 5, "입고")
+        If Not administrator Then store.SignInStaff()
+        Return store.Services
     End Function
 
     Private Shared Function OpenMain(services As AppServices, driver As UiDriver) As MainForm

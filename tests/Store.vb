@@ -4,31 +4,25 @@ Imports RentalManager.Core.Models
 Imports RentalManager.Core.Services
 Imports RentalManager.Data.Backup
 Imports RentalManager.Data.Database
-Imports RentalManager.Data.Repositories
+Imports RentalManager.App
 
 ''' <summary>
-''' The services joined over a fresh temporary data folder as AppServices joins them, but with a
-''' SessionContext that has no ServerAccessGuard: behind the licence gate by the test's own choice.
+''' AppServices over a fresh temporary data folder, behind the licence gate by the test's own call.
 ''' </summary>
 Public NotInheritable Class Store
-    Public ReadOnly Paths As New AppPaths(TestFolder.Create())
-    Public ReadOnly Session As New SessionContext()
-    Public ReadOnly Database As New DatabaseManager(Paths)
-    Public ReadOnly Authentication As AuthenticationService
-    Public ReadOnly Catalog As CatalogService
-    Public ReadOnly Rentals As RentalService
-    Public ReadOnly Users As UserService
-    Public ReadOnly Settings As SettingsService
-    Public ReadOnly Backups As BackupService
+    Public ReadOnly Services As New AppServices(New AppPaths(TestFolder.Create()))
+    Public ReadOnly Paths As AppPaths = Services.Paths
+    Public ReadOnly Session As SessionContext = Services.Session
+    Public ReadOnly Database As DatabaseManager = Services.Database
+    Public ReadOnly Authentication As AuthenticationService = Services.Authentication
+    Public ReadOnly Catalog As CatalogService = Services.Catalog
+    Public ReadOnly Rentals As RentalService = Services.Rentals
+    Public ReadOnly Users As UserService = Services.Users
+    Public ReadOnly Settings As SettingsService = Services.Settings
+    Public ReadOnly Backups As BackupService = Services.Backups
 
     Public Sub New(Optional setup As Boolean = True)
-        Dim userRepository As New UserRepository(Database)
-        Authentication = New AuthenticationService(userRepository, Session)
-        Catalog = New CatalogService(New CatalogRepository(Database), Session)
-        Rentals = New RentalService(New RentalRepository(Database), Session)
-        Users = New UserService(userRepository, Session)
-        Settings = New SettingsService(New SettingsRepository(Database), Session)
-        Backups = New BackupService(Database, Paths, Session)
+        Services.ServerAuth.Gate.Authorize()
         If setup Then
             Paths.EnsureDirectories()
             Database.InitializeDatabase()
