@@ -9,6 +9,19 @@ Public Class RentalTests
         Return New RentalOrder With {.CustomerId = customerId, .StartDate = Date.Today, .EndDate = Date.Today.AddDays(days), .BillingMode = mode, .Lines = lines.ToList()}
     End Function
 
+    ''' <summary>
+    ''' A confirmed and dispatched order of one quantity line, starting today, from 10 in stock.
+    ''' </summary>
+    Private Shared Function DispatchedOrder(store As Store, days As Integer, mode As String, quantity As Integer, price As Long) As Long
+        Dim customer = store.AddCustomer("김고객")
+        Dim chair = store.AddProduct("의자", "QUANTITY")
+        store.Catalog.AdjustStock(chair, 10, "입고")
+        Dim id = store.Rentals.CreateReservation(NewOrder(customer, days, mode, New RentalLine With {.ProductId = chair, .Quantity = quantity, .UnitPrice = price}))
+        store.Rentals.Confirm(id, 1)
+        store.Rentals.Dispatch(id, 2)
+        Return id
+    End Function
+
     Private Shared Function Row(table As DataTable, id As Long) As DataRow
         Return table.Rows.Cast(Of DataRow)().Single(Function(r) CLng(r("Id")) = id)
     End Function
@@ -99,12 +112,7 @@ Public Class RentalTests
     <Fact>
     Public Sub PaymentsKeepWithinTheBalanceAndOnlyAdministratorsVoid()
         Dim store As New Store()
-        Dim customer = store.AddCustomer("김고객")
-        Dim chair = store.AddProduct("의자", "QUANTITY")
-        store.Catalog.AdjustStock(chair, 10, "입고")
-        Dim id = store.Rentals.CreateReservation(NewOrder(customer, 1, "ONCE", New RentalLine With {.ProductId = chair, .Quantity = 5, .UnitPrice = 20000}))
-        store.Rentals.Confirm(id, 1)
-        store.Rentals.Dispatch(id, 2)
+        DispatchedOrder(store, 1, "ONCE", 5, 20000)
         Dim invoiceId = CLng(store.Rentals.ReadInvoices("").Rows(0)("Id"))
         Dim paymentId = store.Rentals.RecordPayment(invoiceId, 60000, "CASH", "")
         Assert.Equal("부분수납", store.Rentals.ReadInvoices("").Rows(0)("상태"))
@@ -124,12 +132,7 @@ Public Class RentalTests
     <Fact>
     Public Sub MonthlyBillingProRatesOncePerMonth()
         Dim store As New Store()
-        Dim customer = store.AddCustomer("김고객")
-        Dim chair = store.AddProduct("의자", "QUANTITY")
-        store.Catalog.AdjustStock(chair, 10, "입고")
-        Dim id = store.Rentals.CreateReservation(NewOrder(customer, 20, "MONTH", New RentalLine With {.ProductId = chair, .Quantity = 2, .UnitPrice = 30000}))
-        store.Rentals.Confirm(id, 1)
-        store.Rentals.Dispatch(id, 2)
+        Dim id = DispatchedOrder(store, 20, "MONTH", 2, 30000)
         Assert.Equal(0, store.Rentals.ReadInvoices("").Rows.Count)
         store.Rentals.ReturnOrder(id, 3, 0, "이상 없음")
         Assert.Equal(1, store.Rentals.GenerateMonthlyInvoices(Date.Today))
