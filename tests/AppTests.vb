@@ -98,4 +98,24 @@ Public Class AppTests
         Assert.Equal(3000L, order.Lines.Single().UnitPrice)
         Assert.Equal(Date.Today.AddDays(1), order.EndDate)
     End Sub
+
+    <Fact>
+    Public Sub OrderDetailsCloseWithTheirButton()
+        Dim store As New Store()
+        Dim chair = store.AddProduct("의자", "QUANTITY")
+        store.Catalog.AdjustStock(chair, 5, "입고")
+        Dim id = store.Rentals.CreateReservation(New RentalOrder With {.CustomerId = store.AddCustomer("김고객"), .StartDate = Date.Today, .EndDate = Date.Today.AddDays(2),
+            .BillingMode = "ONCE", .Lines = {New RentalLine With {.ProductId = chair, .Quantity = 1}}.ToList()})
+        Dim errorText As String = Nothing
+        Using driver As New UiDriver()
+            driver.OnDialog = Function(dialog)
+                                  UiDriver.Save(dialog)
+                                  errorText = UiDriver.Member(Of Label)(dialog, "_errorLabel").Text
+                                  Return dialog.DialogResult = DialogResult.OK
+                              End Function
+            Call New RentalEditors(store.Services).Details(Nothing, store.Rentals.GetOrder(id))
+            Assert.Empty(driver.Unexpected)
+        End Using
+        Assert.Equal("", errorText)
+    End Sub
 End Class

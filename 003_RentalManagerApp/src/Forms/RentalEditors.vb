@@ -112,6 +112,8 @@ Namespace Forms
             Using form As New EditFormBase("예약 / 계약 상세", value.OrderCode & " · " & value.CustomerName, "닫기")
                 ' This dialog is view-only, so closing it needs no discard confirmation.
                 form.ConfirmDiscardChanges = False
+                form.SaveAction = Sub()
+                                  End Sub
                 form.AddText("계약번호", value.ContractCode, 200, False, False, True)
                 form.AddText("계약 기간", value.StartDate.ToString("yyyy-MM-dd") & " ~ " & value.EndDate.ToString("yyyy-MM-dd"), 200, False, False, True)
                 form.AddText("청구 기준", If(value.BillingMode = "MONTH", "월 단가 · 후불 일할 청구", "전체 기간 대여료"), 200, False, False, True)
