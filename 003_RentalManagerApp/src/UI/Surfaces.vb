@@ -12,6 +12,7 @@ Public Class SurfacePanel
     Private _outline As Color = Color.FromArgb(225, 234, 246)
     Private _shadow As Boolean = True
     Private _cornerRadius As Integer = 16
+    Private _autoScroll As Boolean
 
     Public Sub New()
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
@@ -58,18 +59,31 @@ Public Class SurfacePanel
     End Function
 
     ''' <summary>
-    ''' Mono's scroll bars fail on the management pages' selection preview, which those pages hide
-    ''' and show in a collapsing column (ArgumentOutOfRangeException from
-    ''' ScrollableControl.Recalculate), so under Mono that surface does not scroll.
+    ''' Mono's scroll bars throw (ArgumentOutOfRangeException from ScrollableControl.Recalculate)
+    ''' while a scrolling surface has no room inside its padding, as the management pages'
+    ''' selection preview in its collapsed column. Under Mono a surface scrolls only while it has
+    ''' that room.
     ''' </summary>
     Public Overrides Property AutoScroll As Boolean
         Get
             Return MyBase.AutoScroll
         End Get
         Set(value As Boolean)
-            MyBase.AutoScroll = value AndAlso Not (Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Name = "SelectionPreview")
+            _autoScroll = value
+            ApplyAutoScroll()
         End Set
     End Property
+
+    Protected Overrides Sub OnSizeChanged(e As EventArgs)
+        ApplyAutoScroll()
+        MyBase.OnSizeChanged(e)
+    End Sub
+
+    Private Sub ApplyAutoScroll()
+        Dim room = Type.GetType("Mono.Runtime") Is Nothing OrElse
+            (Width > Padding.Horizontal + SystemInformation.VerticalScrollBarWidth AndAlso Height > Padding.Vertical + SystemInformation.HorizontalScrollBarHeight)
+        If MyBase.AutoScroll <> (_autoScroll AndAlso room) Then MyBase.AutoScroll = _autoScroll AndAlso room
+    End Sub
 
     Protected Overrides Sub OnPaintBackground(e As PaintEventArgs)
         UiGeometry.PaintButtonBackground(Me, e.Graphics)
