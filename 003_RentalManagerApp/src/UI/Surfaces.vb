@@ -13,6 +13,7 @@ Public Class SurfacePanel
     Private _shadow As Boolean = True
     Private _cornerRadius As Integer = 16
     Private _autoScroll As Boolean
+    Private Shared ReadOnly OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
 
     Public Sub New()
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
@@ -80,9 +81,9 @@ Public Class SurfacePanel
     End Sub
 
     Private Sub ApplyAutoScroll()
-        Dim room = Type.GetType("Mono.Runtime") Is Nothing OrElse
-            (Width > Padding.Horizontal + SystemInformation.VerticalScrollBarWidth AndAlso Height > Padding.Vertical + SystemInformation.HorizontalScrollBarHeight)
-        If MyBase.AutoScroll <> (_autoScroll AndAlso room) Then MyBase.AutoScroll = _autoScroll AndAlso room
+        Dim scrolls = _autoScroll AndAlso (Not OnMono OrElse
+            (Width > Padding.Horizontal + SystemInformation.VerticalScrollBarWidth AndAlso Height > Padding.Vertical + SystemInformation.HorizontalScrollBarHeight))
+        If MyBase.AutoScroll <> scrolls Then MyBase.AutoScroll = scrolls
     End Sub
 
     Protected Overrides Sub OnPaintBackground(e As PaintEventArgs)
