@@ -59,6 +59,10 @@ Public Class RentalTests
         Assert.Equal(1, invoices.Rows.Count)
         Assert.Equal(58000L, Convert.ToInt64(invoices.Rows(0)("청구액")))
         Assert.Equal("대여중", Row(store.Rentals.ReadOrders("returns", ""), id)("상태"))
+        Dim html = RentalManager.App.Forms.RentalEditors.ContractHtml(order, "<ACME>")
+        Assert.Contains("계약번호: " & order.ContractCode & " / 상태: 대여 중", html)
+        Assert.Contains("공급자: &lt;ACME&gt;<br>", html)
+        Assert.Contains("합계 " & 58000.ToString("N0") & "원", html)
 
         Assert.Throws(Of UserFriendlyException)(Sub() store.Rentals.ReturnOrder(id, order.RowVersion, 0, ""))
         store.Rentals.ReturnOrder(id, order.RowVersion, 15000, "렌즈 흠집")
